@@ -1,0 +1,40 @@
+Imports System.ServiceProcess
+Imports LanleVel
+Imports System.DirectoryServices.AccountManagement
+Module modVars
+    Public Const pmsyncsvc As String = "LanleVel Data Sync Service"
+    Public WithEvents myPMService As New ServiceProcess.ServiceController(pmsyncsvc)
+    Public isAdmin As Boolean
+    Public my_version, new_version As String
+    Public isBusy As Boolean = False
+    Public temp_folder As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\LanleVel\LanleVel Data Server\Updates"
+    Public filepath As String
+    Public progdata As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
+    Public devFile As String = $"{progdata}\LanleVel\DataWarehouseDev"
+    Public logos_path = PMPointer.GetPMFolder & "\Logos"
+    Public Function CheckAdminPermissions() As Boolean
+        ' Reset first so that a True from an earlier call never survives. The shared field and the
+        ' return value always agree.
+        isAdmin = False
+        Dim pc As PrincipalContext
+        pc = New PrincipalContext(ContextType.Machine)
+        Dim qbe As New UserPrincipal(pc)
+        ' The search runs against local machine accounts by the current user's name. If nothing
+        ' matches, the result stays False.
+        qbe.Name = SystemInformation.UserName
+        Dim ps As New PrincipalSearcher
+        ps.QueryFilter = qbe
+        Dim results As PrincipalSearchResult(Of Principal)
+        results = ps.FindAll()
+
+        For Each p As Principal In results
+            For Each gp As Principal In p.GetGroups()
+                ' Only an exact, case-sensitive match on the group's string form counts.
+                If gp.ToString = "Administrators" Then
+                    isAdmin = True
+                End If
+            Next
+        Next
+        Return isAdmin
+    End Function
+End Module
