@@ -6,9 +6,10 @@ Public Class PMPointer
 
    ''' <summary>
    ''' GetDirectoryName returns the parent of the common documents folder, for example
-   ''' C:\Users\Public\Documents gives C:\Users\Public.
+   ''' C:\Users\Public\Documents gives C:\Users\Public. Where there is no such folder (Mono), the PUBLIC
+   ''' environment variable, which holds that same folder on Windows, is taken instead.
    ''' </summary>
-   Public Shared GetPublicFolder As String = Path.GetDirectoryName(System.Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments))
+   Public Shared GetPublicFolder As String = If(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) = "", Environment.GetEnvironmentVariable("PUBLIC"), Path.GetDirectoryName(System.Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments)))
    ''' <summary>
    ''' Shared fields initialise in declaration order; each of these depends on the ones above it, so
    ''' moving a line up would format with Nothing.
