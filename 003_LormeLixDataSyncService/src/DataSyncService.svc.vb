@@ -48,7 +48,7 @@ End Interface
 ''' SessionMode.Required rejects any binding without sessions, and the callback contract needs a
 ''' duplex binding. Each client's callback channel is tied to its session.
 ''' </summary>
-<ServiceContract(SessionMode:=SessionMode.Required, CallbackContract:=GetType(IService1DuplexCallback))>
+<ServiceContract(SessionMode:=System.ServiceModel.SessionMode.Required, CallbackContract:=GetType(IService1DuplexCallback))>
 Public Interface IDataSync
 
     ''' <summary>

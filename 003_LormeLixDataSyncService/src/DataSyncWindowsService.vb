@@ -36,8 +36,11 @@ Public Class DataSyncWindowsService
     End Sub
 
     Public Shared Sub RunAsAConsole(args As String())
-        Console.WriteLine("TODO - Press any key to exit...")
+        Dim service As New DataSyncWindowsService
+        service.OnStart(args)
+        Console.WriteLine("Service started - press Enter to stop...")
         Console.ReadLine()
+        service.OnStop()
     End Sub
 
     Public Shared Sub RunAsAService()

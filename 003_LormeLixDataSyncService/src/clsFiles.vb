@@ -14,7 +14,7 @@ Public Class clsFiles
     End Sub
     Public Shared Sub CreateDataFolder()
         Try
-            Dim dataroot = Path.GetDirectoryName(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments))
+            Dim dataroot = LanleVel.PMPointer.GetPublicFolder
             Dim corepath = dataroot & "\LanleVel"
             Dim datapath = corepath & "\Data"
             If Not Directory.Exists(corepath) Then

@@ -96,7 +96,7 @@ Public Class clsImport
                     db_file = String.Format("{0}\{1}", zip_folder, sqlite_name)
 
                     ''' POPULATE RAW QUERY
-                    sqlite_raw += String.Format("ATTACH '{0}' AS CAT{1} KEY 'YOUR_CATALOG_DB_KEY';", db_file, catid)
+                    sqlite_raw += String.Format("ATTACH '{0}' AS CAT{1} KEY 'YOUR_CATALOG_DB_KEY';", db_file.Replace("\"c, Path.DirectorySeparatorChar), catid)
                     sqlite_raw += String.Format("INSERT OR IGNORE INTO CAT_INFO SELECT * FROM CAT{0}.CAT_INFO;", catid)
                     sqlite_raw += String.Format("INSERT INTO CAT_DESC (CAT_ID,LANG_ID,CAT_NAME,CAT_DESC) SELECT CAT_ID,LANG_ID,CAT_NAME,CAT_DESC FROM CAT{0}.CAT_DESC;", catid)
                     sqlite_raw += String.Format("INSERT OR IGNORE INTO CAT_LANG (CAT_ID,LANG_ID) SELECT CAT_ID,LANG_ID FROM CAT{0}.CAT_LANG;", catid)

@@ -192,6 +192,7 @@ Public Class clsScheduler
     Async Sub Start()
         WriteToEventLog("Starting Scheduler", EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
 
+        Quartz.Logging.LogProvider.SetCurrentLogProvider(New ConsoleLogProvider())
         schedFact = New StdSchedulerFactory
 
         sched = Await schedFact.GetScheduler

@@ -301,7 +301,7 @@ Public Class clsUpdater
 
         Dim client = New WebClient()
         Dim json As String
-        json = client.DownloadString($"https://api.catalog-sync.example/datawarehouse/getEnterprises.php?key={api_key}")
+        json = client.DownloadString($"{My.Settings.ApiServer}/datawarehouse/getEnterprises.php?key={api_key}")
 
         Dim job As JObject = JObject.Parse(json)
         Dim data As String = job("data").ToString
@@ -348,7 +348,7 @@ Public Class clsUpdater
 
         Dim client = New WebClient()
         Dim json As String
-        json = client.DownloadString($"https://api.catalog-sync.example/datawarehouse/getCatalogs.php?key={api_key}")
+        json = client.DownloadString($"{My.Settings.ApiServer}/datawarehouse/getCatalogs.php?key={api_key}")
 
         Dim job As JObject = JObject.Parse(json)
         Dim data As String = job("data").ToString
@@ -1327,7 +1327,7 @@ Public Class clsUpdater
                 If Directory.EnumerateFiles(logos_path).Count = 0 Then
                     refresh_logos = True
                 End If
-                Dim logosversion As String = webClient.DownloadString("https://data.catalog-sync.example/logos/logos")
+                Dim logosversion As String = webClient.DownloadString($"{s3_server}/logos/logos")
                 Dim op_logosVersion As String = GetLogosVersion()
                 If Not logosversion = op_logosVersion Then
                     refresh_logos = True
@@ -1335,7 +1335,7 @@ Public Class clsUpdater
                 If refresh_logos Then
                     WriteToEventLog($"Refreshing Logos - Current:{op_logosVersion} New:{logosversion} ", EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
                     Dim zipFile As String = logos_path + "\logos.zip"
-                    webClient.DownloadFile("https://data.catalog-sync.example/logos/logos.zip", zipFile)
+                    webClient.DownloadFile($"{s3_server}/logos/logos.zip", zipFile)
                     Using zip As ZipArchive = System.IO.Compression.ZipFile.OpenRead(zipFile)
                         For Each entry As ZipArchiveEntry In zip.Entries
                             entry.ExtractToFile(System.IO.Path.Combine(logos_path, entry.FullName), True)

@@ -245,5 +245,39 @@ Namespace My
                 Me("LastUpdateCheck") = value
             End Set
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://api.catalog-sync.example")>  _
+        Public ReadOnly Property ApiServer() As String
+            Get
+                Return CType(Me("ApiServer"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://data.catalog-sync.example")>  _
+        Public ReadOnly Property DataServer() As String
+            Get
+                Return CType(Me("DataServer"),String)
+            End Get
+        End Property
     End Class
+End Namespace
+
+Namespace My
+    
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
+    Friend Module MySettingsProperty
+        
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
+        Friend ReadOnly Property Settings() As Global.LormeLix.DataSyncService.My.MySettings
+            Get
+                Return Global.LormeLix.DataSyncService.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
