@@ -117,7 +117,7 @@ Public Class clsUpdater
             data_updates = data_remote.Clone
             data_updates.TableName = "DATA_UPDATES"
             'Sort the enterprises
-            Dim DataView = ent_remote.AsDataView
+            Dim DataView = New DataView(ent_remote)
             DataView.Sort = "ENT_NAME ASC"
             ent_remote = DataView.ToTable
 
