@@ -34,7 +34,7 @@ Public Class DataSyncServiceTests
     <Fact>
     Public Sub ClientsRegisterAndLeave()
         m_callbackList.Clear()
-        Dim said As String = RunHost(String.Join(vbLf, "Register first", "Register second", "Wait 10", "MakeBusy", "Wait 10",
+        Dim said As String = RunHost(String.Join(vbLf, "Register first", "Wait 10", "Register second", "Wait 10", "MakeBusy", "Wait 10",
                                                 "Disconnect first", "Wait 10", "Quit"))
         Assert.Contains("[second] isBusy(True)", said)
         Assert.Equal({"second|127.0.0.1"}, m_callbackList.Select(Function(c) c.SystemName & "|" & c.IPAddress))
