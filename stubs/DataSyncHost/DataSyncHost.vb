@@ -70,7 +70,7 @@ Public Module DataSyncHost
                         Console.WriteLine("Settings saved")
                     Case "Wait"
                         Dim until As Date = Date.Now.AddSeconds(CDbl(words(1)))
-                        For Each t As Thread In running.ToArray
+                        For Each t As Thread In running
                             t.Join(TimeSpan.FromTicks(Math.Max(0, (until - Date.Now).Ticks)))
                         Next
                     Case Else
@@ -82,7 +82,7 @@ Public Module DataSyncHost
             If call1 IsNot Nothing Then StartOneWay(line, call1, channel)
             line = input.ReadLine()
         End While
-        For Each t As Thread In running.ToArray
+        For Each t As Thread In running
             t.Join()
         Next
         CType(service, IDisposable).Dispose()
@@ -109,10 +109,8 @@ Public Module DataSyncHost
                     Console.WriteLine($"{line}: {ex.GetType.Name}: {ex.Message}")
                 End Try
             End Sub)
-        SyncLock running
-            running.RemoveAll(Function(t) Not t.IsAlive)
-            running.Add(worker)
-        End SyncLock
+        running.RemoveAll(Function(t) Not t.IsAlive)
+        running.Add(worker)
         worker.Start()
     End Sub
 End Module
