@@ -18,6 +18,8 @@ Public Module ServiceFixture
         probe.Stop()
         CatalogSyncServer.CatalogSyncServer.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sample"), port)
         Dim url As String = $"http://127.0.0.1:{port}"
+        ' A first run's settings upgrade reloads the settings: let it happen before they are pointed here.
+        UpgradeSettings()
         LormeLix.DataSyncService.My.MySettings.Default("ApiServer") = url
         LormeLix.DataSyncService.My.MySettings.Default("DataServer") = url
         s3_server = url

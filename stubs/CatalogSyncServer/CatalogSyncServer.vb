@@ -32,7 +32,11 @@ Public Module CatalogSyncServer
                         Serve(context, root)
                     Catch ex As Exception
                         Console.Error.WriteLine(ex.Message)
-                        context.Response.StatusCode = 500
+                        ' A client that went away after the answer began: its status can no longer change.
+                        Try
+                            context.Response.StatusCode = 500
+                        Catch
+                        End Try
                     End Try
                     context.Response.Close()
                 End While
