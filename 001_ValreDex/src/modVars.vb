@@ -16,25 +16,25 @@ Module modVars
         ' Reset first so that a True from an earlier call never survives. The shared field and the
         ' return value always agree.
         isAdmin = False
-        Dim pc As PrincipalContext
-        pc = New PrincipalContext(ContextType.Machine)
-        Dim qbe As New UserPrincipal(pc)
-        ' The search runs against local machine accounts by the current user's name. If nothing
-        ' matches, the result stays False.
-        qbe.Name = SystemInformation.UserName
-        Dim ps As New PrincipalSearcher
-        ps.QueryFilter = qbe
-        Dim results As PrincipalSearchResult(Of Principal)
-        results = ps.FindAll()
-
-        For Each p As Principal In results
-            For Each gp As Principal In p.GetGroups()
-                ' Only an exact, case-sensitive match on the group's string form counts.
-                If gp.ToString = "Administrators" Then
-                    isAdmin = True
-                End If
-            Next
-        Next
+        Using pc As New PrincipalContext(ContextType.Machine), ps As New PrincipalSearcher
+            Dim qbe As New UserPrincipal(pc)
+            ' The search runs against local machine accounts by the current user's name. If nothing
+            ' matches, the result stays False.
+            qbe.Name = SystemInformation.UserName
+            ps.QueryFilter = qbe
+            Using results As PrincipalSearchResult(Of Principal) = ps.FindAll()
+                For Each p As Principal In results
+                    Using groups As PrincipalSearchResult(Of Principal) = p.GetGroups()
+                        For Each gp As Principal In groups
+                            ' Only an exact, case-sensitive match on the group's string form counts.
+                            If gp.ToString = "Administrators" Then
+                                isAdmin = True
+                            End If
+                        Next
+                    End Using
+                Next
+            End Using
+        End Using
         Return isAdmin
     End Function
 End Module

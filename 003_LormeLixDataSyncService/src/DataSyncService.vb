@@ -40,27 +40,33 @@ Public Class DataSyncService
     Private Sub Register(systemName As String) Implements IDataSync.Register
         WriteToEventLog(String.Format("Register: {0}", systemName), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
 
-        callback = OperationContext.Current.GetCallbackChannel(Of IService1DuplexCallback)()
+        SyncLock m_callbackList
+            callback = OperationContext.Current.GetCallbackChannel(Of IService1DuplexCallback)()
 
-        AddHandler OperationContext.Current.Channel.Faulted, AddressOf ClientFaulted
-        AddHandler OperationContext.Current.Channel.Closed, AddressOf ClientClosed
+            AddHandler OperationContext.Current.Channel.Faulted, AddressOf ClientFaulted
+            AddHandler OperationContext.Current.Channel.Closed, AddressOf ClientClosed
 
-        client = m_callbackList.Find(Function(c) c.SystemName = systemName)
-        If client Is Nothing Then
-            ' new client connected to the service
-            client = New RegisteredClient
-            client.SystemName = systemName
-            client.IPAddress = GetClientAddress()
-            client.CallBack = callback
-            m_callbackList.Add(client)
-            WriteToEventLog(String.Format("Newly Connected: {0} ({1})", systemName, client.IPAddress), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
-        Else
-            WriteToEventLog(String.Format("Reconnected: {0} ({1})", systemName, client.IPAddress), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
-        End If
+            client = m_callbackList.Find(Function(c) c.SystemName = systemName)
+            If client Is Nothing Then
+                ' new client connected to the service
+                client = New RegisteredClient
+                client.SystemName = systemName
+                client.IPAddress = GetClientAddress()
+                client.CallBack = callback
+                m_callbackList.Add(client)
+                WriteToEventLog(String.Format("Newly Connected: {0} ({1})", systemName, client.IPAddress), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+            Else
+                ' A reconnect comes on a new session, whose channel replaces the old one.
+                client.CallBack = callback
+                WriteToEventLog(String.Format("Reconnected: {0} ({1})", systemName, client.IPAddress), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+            End If
+        End SyncLock
     End Sub
 
     ' Caching because there are various calls to this function from different places
     Private Sub CachedRefresh() Implements IDataSync.CachedRefresh
+        ' The data goes to the client that asked for it.
+        callback = OperationContext.Current.GetCallbackChannel(Of IService1DuplexCallback)()
         If Not isBusy() Then
             If isCacheExpired() Then
                 WriteToEventLog("Cache Expired", EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
@@ -81,12 +87,14 @@ Public Class DataSyncService
 
     Private Sub Disconnect(systemName As String) Implements IDataSync.Disconnect
         WriteToEventLog(String.Format("Disconnect: {0}", systemName), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
-        client = m_callbackList.Find(Function(c) c.SystemName = systemName)
-        If Not client Is Nothing Then
-            m_callbackList.Remove(client)
-            WriteToEventLog(String.Format("Connection {2}: {0} ({1})", client.SystemName, client.IPAddress, "Disconnected"), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
-            WriteToEventLog("User connected to service: " & m_callbackList.Count, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
-        End If
+        SyncLock m_callbackList
+            Dim client As RegisteredClient = m_callbackList.Find(Function(c) c.SystemName = systemName)
+            If Not client Is Nothing Then
+                m_callbackList.Remove(client)
+                WriteToEventLog(String.Format("Connection {2}: {0} ({1})", client.SystemName, client.IPAddress, "Disconnected"), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+                WriteToEventLog("User connected to service: " & m_callbackList.Count, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+            End If
+        End SyncLock
     End Sub
 
     Private Function GetClientAddress() As String
@@ -113,13 +121,15 @@ Public Class DataSyncService
 
     Private Shared Sub RemoveClientMachine(remoteMachine As IService1DuplexCallback, DisconnectStatus As String)
         If Not remoteMachine Is Nothing Then
-            client = m_callbackList.Find(Function(c) c.CallBack Is remoteMachine)
+            SyncLock m_callbackList
+                Dim client As RegisteredClient = m_callbackList.Find(Function(c) c.CallBack Is remoteMachine)
 
-            If Not client Is Nothing Then
-                m_callbackList.Remove(client)
-                WriteToEventLog(String.Format("Connection {2}: {0} ({1})", client.SystemName, client.IPAddress, DisconnectStatus), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
-                WriteToEventLog("List: " & m_callbackList.Count, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
-            End If
+                If Not client Is Nothing Then
+                    m_callbackList.Remove(client)
+                    WriteToEventLog(String.Format("Connection {2}: {0} ({1})", client.SystemName, client.IPAddress, DisconnectStatus), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+                    WriteToEventLog("List: " & m_callbackList.Count, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+                End If
+            End SyncLock
 
         End If
     End Sub
@@ -130,9 +140,10 @@ Public Class DataSyncService
             If CheckForServerSoftwareUpdate() = True Then Return
             If myUpdater Is Nothing Then myUpdater = New clsUpdater
             myUpdater.LoadData()
-            ImNotBusy()
         Catch ex As Exception
             WriteToEventLog(ex.ToString, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+        Finally
+            ImNotBusy()
         End Try
     End Sub
 
@@ -142,10 +153,10 @@ Public Class DataSyncService
                 myUpdater.Cancel()
             Else
                 Dim myds As New DataSet
-                Dim sr As New StringReader(status)
-                myds.ReadXml(sr)
-                sr = New StringReader(status_schema)
+                Dim sr As New StringReader(status_schema)
                 myds.ReadXmlSchema(sr)
+                sr = New StringReader(status)
+                myds.ReadXml(sr)
                 If myds.Tables.Count Then
                     myUpdater.PrepareDownloads(myds.Tables(0))
                 Else
@@ -244,7 +255,8 @@ Public Class DataSyncService
             My.Settings.Save()
             myScheduler.AddCatalogUpdateSchedule()
         Catch ex As Exception
-            WriteToEventLog(ex.ToString, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+            WriteToEventLog(ex.ToString, EventLogEntryType.Error, "LanleVel Data Sync Service", "LanleVel Service")
+            Throw New FaultException(ex.Message)
         End Try
     End Sub
 

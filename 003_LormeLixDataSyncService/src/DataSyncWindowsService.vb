@@ -99,7 +99,9 @@ Public Class DataSyncWindowsService
 
             serviceHost.Open()
         Catch ex As Exception
-            WriteToEventLog("Cannot Start Service: " & ex.ToString, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+            WriteToEventLog("Cannot Start Service: " & ex.ToString, EventLogEntryType.Error, "LanleVel Data Sync Service", "LanleVel Service")
+            ' The service manager then reports that the service did not start.
+            Throw
         End Try
     End Sub
 
@@ -129,7 +131,8 @@ Public Class DataSyncWindowsService
 
     Protected Overrides Sub OnStop()
         If Not serviceHost Is Nothing Then
-            serviceHost.Close()
+            ' A host that failed to open is faulted and cannot be closed, only aborted.
+            If serviceHost.State = CommunicationState.Faulted Then serviceHost.Abort() Else serviceHost.Close()
             serviceHost = Nothing
         End If
     End Sub

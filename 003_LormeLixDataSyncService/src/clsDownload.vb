@@ -122,6 +122,7 @@ Public Class clsDownload
                     WriteToEventLog("No Files During Compare", EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
                 Else
                     Dim count As Integer = 0
+                    Dim DataBytesBefore As ULong = TotalDataBytes
                     For Each fc As DataRow In compareFiles.Rows
                         Dim filename As String = fc("filename")
                         ' Only the last part of the key names the local file. The local folder
@@ -169,7 +170,11 @@ Public Class clsDownload
                             End If
                         End If
                     Next
-                    WriteToEventLog(r.CatName & " Download Size: " & FormatBytes(TotalDataBytes), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+                    ' Only the queued files are counted, so the last one queued completes the catalog.
+                    For Each queued As DownloadFileInfo In files.Where(Function(f) f.EntId = r.EntId AndAlso f.CatId = r.CatId)
+                        queued.TotalFiles = count
+                    Next
+                    WriteToEventLog(r.CatName & " Download Size: " & FormatBytes(TotalDataBytes - DataBytesBefore), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
                     If isCancelled Then
                         CancelFinished()
                         Return
@@ -187,6 +192,10 @@ Public Class clsDownload
             End If
         Catch ex As Exception
             WriteToEventLog(ex.ToString, EventLogEntryType.Error, "LanleVel Data Sync Service", "LanleVel Service")
+            ' The run ends as a cancelled one with an error, so listeners hear of it and nothing is installed.
+            isCancelled = True
+            ErrorDownloads += 1
+            CancelDownloadLoop()
         End Try
     End Sub
 
@@ -269,7 +278,8 @@ Public Class clsDownload
                     ' only ever 0 or 1. A failed download surfaces as an exception from Wait. It
                     ' is logged below, and the loop moves on to the next queued file.
                     downloadTask.Wait()
-                    If isCancelled Then
+                    ' The completion handler has already summed up a cancel that emptied the queue.
+                    If isCancelled AndAlso _downloadUrls.Count <> 0 Then
                         WriteToEventLog("Downloads Cancelled", EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
                         ErrorDownloads += _downloadUrls.Count
                         _downloadUrls.Clear()
@@ -294,7 +304,8 @@ Public Class clsDownload
             sw.Reset()
             Dim filename As String
             Dim entid, catid As ULong
-            Dim filenumber, totalfiles, filesize As Integer
+            Dim filenumber, totalfiles As Integer
+            Dim filesize As Long
             Using client = DirectCast(sender, WebClient)
                 filename = client.QueryString("file")
                 entid = client.QueryString("entid")
@@ -365,7 +376,7 @@ Public Class clsDownload
         RaiseEvent ProgressCompleted(completeddownloads, errordownloads)
     End Sub
 
-    Private Sub DownloadCompletedHandler(filename As String, totaldownloads As Integer, completeddownloads As Integer, entid As ULong, catid As ULong, filenumber As Integer, totalfiles As Integer, avrgspeed As String, totalsize As Integer, time_elapsed As Long)
+    Private Sub DownloadCompletedHandler(filename As String, totaldownloads As Integer, completeddownloads As Integer, entid As ULong, catid As ULong, filenumber As Integer, totalfiles As Integer, avrgspeed As String, totalsize As Long, time_elapsed As Long)
         Dim onlyfilename As String = Path.GetFileNameWithoutExtension(filename)
         Dim t As TimeSpan = TimeSpan.FromMilliseconds(time_elapsed)
         WriteToEventLog($"Download Completed: {filename}{vbNewLine}{vbNewLine}Total: {completeddownloads}/{totaldownloads}{vbNewLine}Entid: {entid}{vbNewLine}Catid: {catid}{vbNewLine}Average Speed: {avrgspeed}{vbNewLine}Total Size: {totalsize}{vbNewLine}Time Elapsed: {t.Minutes} Minutes and {t.Seconds} Seconds", EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")

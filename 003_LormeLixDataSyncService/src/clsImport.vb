@@ -82,6 +82,7 @@ Public Class clsImport
 
                 ''' ENTERPRISE CATALOG DATA INSERT STATEMENT
                 Dim sqlite_raw As String = ""
+                Dim imported As Boolean = False
 
                 ''' SET TIMER FOR ZIP FILE
                 timer1 = New Timers.Timer
@@ -168,6 +169,7 @@ Public Class clsImport
                                 End Using
                             End If
                         End Using
+                        imported = True
 
                         clsXML.AddEnterpriseRecentlyUpdatedXML(catalog.EntId, catalog.EntCode, catalog.EntName, Environment.MachineName)
                         If Not dataonly Then
@@ -183,19 +185,20 @@ Public Class clsImport
                 End If
 
                 If Not dataonly Then
-                    ''' AT THIS POINT THE FULL FILE HAS BEEN IMPORTED
-
                     ''' END TIMER
                     timer1.Stop()
+                    timer1.Dispose()
 
-                    ''' UPDATE PROGRESS
-                    If Not isFaulted() Then
-                        callback.ImportProgress(entid, catid, 100, db_file)
-                    End If
-                    SetImportProgress(100, entid, catid)
-                    filesdone += 1
-                    If Not isFaulted() Then
-                        callback.TotalProgress(filesdone, totalfiles, db_file, entid, catid, "Imported")
+                    ''' UPDATE PROGRESS ONLY WHEN THE FULL FILE HAS BEEN IMPORTED
+                    If imported Then
+                        If Not isFaulted() Then
+                            callback.ImportProgress(entid, catid, 100, db_file)
+                        End If
+                        SetImportProgress(100, entid, catid)
+                        filesdone += 1
+                        If Not isFaulted() Then
+                            callback.TotalProgress(filesdone, totalfiles, db_file, entid, catid, "Imported")
+                        End If
                     End If
 
                     ''' delete zip
@@ -218,14 +221,17 @@ Public Class clsImport
             Next
 
             If Not dataonly And Not isFaulted() Then
-                callback.ImportsComplete(totalfiles)
+                callback.ImportsComplete(filesdone)
             End If
 
             ''' RAISE EVENT
             RaiseEvent OnImportComplete(Nothing, Nothing)
         Catch ex As Exception
             cancel = True
-            WriteToEventLog(ex.ToString, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+            WriteToEventLog(ex.ToString, EventLogEntryType.Error, "LanleVel Data Sync Service", "LanleVel Service")
+            If timer1 IsNot Nothing Then timer1.Dispose()
+            ''' THE CALLER STILL HEARS THAT THE IMPORT HAS ENDED
+            RaiseEvent OnImportComplete(Nothing, Nothing)
         End Try
     End Sub
 

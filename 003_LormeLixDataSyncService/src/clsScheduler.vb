@@ -16,8 +16,8 @@ Public Class clsScheduler
         WriteToEventLog("Adding Scheduled Jobs", EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
 
         ' ScheduleJob rejects a job key that already exists, so any earlier Job1 and Job2 are
-        ' removed before they are added again below.
-        DeleteJobs()
+        ' removed, and the removal waited for, before they are added again below.
+        DeleteJobs().Wait()
 
         Dim catalogJob As IJobDetail
         catalogJob = JobBuilder.Create(Of CatalogUpdateJob)() _
@@ -87,7 +87,7 @@ Public Class clsScheduler
             Return Function(level, func, logException, parameters)
                        If level >= Quartz.Logging.LogLevel.Info Then
                            If func IsNot Nothing Then
-                               WriteToEventLog("[" & level & "] " & func() & " - " & parameters.ToString, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+                               WriteToEventLog("[" & level & "] " & If(parameters Is Nothing OrElse parameters.Length = 0, func(), String.Format(func(), parameters)), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
                            End If
 
                        End If
@@ -202,7 +202,7 @@ Public Class clsScheduler
         AddCatalogUpdateSchedule()
     End Sub
 
-    Async Sub DeleteJobs()
+    Async Function DeleteJobs() As Task
         sched = Await schedFact.GetScheduler
 
         Dim CatalogUpdateJob As JobKey
@@ -220,7 +220,7 @@ Public Class clsScheduler
             WriteToEventLog("Deleting Scheduled Job: " & SoftwareUpdateJob.Name, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
             Await sched.DeleteJob(SoftwareUpdateJob)
         End If
-    End Sub
+    End Function
 
     Public Async Sub GetRunningJobs()
         sched = Await schedFact.GetScheduler

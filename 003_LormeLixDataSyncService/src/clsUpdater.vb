@@ -25,7 +25,10 @@ Public Class clsUpdater
 
         ImBusy()
 
-        If CheckForServerSoftwareUpdate() Then Return
+        If CheckForServerSoftwareUpdate() Then
+            ImNotBusy()
+            Return
+        End If
 
         If isCancelled Then
             CancelFinished()
@@ -172,10 +175,10 @@ Public Class clsUpdater
                 Dim strDate As String = Date.Now.ToString("yyyy-MM-dd", System.Globalization.DateTimeFormatInfo.InvariantInfo)
                 Dim _local() = cat_local.Select(query, "VER DESC").
                     Where(Function(x) x("END_DATE") >= strDate Or x("END_DATE") = "").
-                    OrderByDescending(Function(x) x("VER")).ToArray
+                    OrderByDescending(Function(x) New Version(CStr(x("VER")))).ToArray
                 Dim _remote() = cat_remote.Select(query, "VER DESC").
                     Where(Function(x) x("END_DATE") >= strDate Or x("END_DATE") = "").
-                    OrderByDescending(Function(x) x("VER")).ToArray
+                    OrderByDescending(Function(x) New Version(CStr(x("VER")))).ToArray
                 If _remote.Count = 0 Then
                     '     No Remote Entries for this catalog (disabled etc)
                 ElseIf _local.Count = 0 Then
@@ -651,7 +654,7 @@ Public Class clsUpdater
                 Dim origin_catid As String = row("ORIGIN_CAT_ID")
                 Dim entid As String = row("ENT_ID")
                 Dim query = $"ORIGIN_CAT_ID='{origin_catid}' and ENT_ID='{entid}'"
-                Dim localCatalogs() = cat_local.Select(query, "VER DESC")
+                Dim localCatalogs() = cat_local.Select(query, "VER DESC").OrderByDescending(Function(x) New Version(CStr(x("VER")))).ToArray
 
                 Dim catalogs_to_keep As Integer = My.Settings.CatalogRetention
                 'check number of catalogs on client that can be deleted (already set to disable) and set it to disable 4 (older)
@@ -732,19 +735,20 @@ Public Class clsUpdater
             End If
         Next
         If sql <> "" Then
-            RemoveEnterpriseData(sql.TrimEnd("|"))
+            RemoveEnterpriseData(sql.TrimEnd("|"), False)
             Using cmd As New SQLiteCommand($"DELETE FROM ent_info WHERE ID IN ({remove_sql.TrimEnd(",")});", cnn)
                 cmd.ExecuteNonQuery()
             End Using
             For Each dr As DataRow In ent_local.Select($"ID IN ({remove_sql.TrimEnd(",")})")
                 dr.Delete()
             Next
-            ent_remote.AcceptChanges()
+            ent_local.AcceptChanges()
         End If
 
     End Sub
 
-    Public Sub RemoveEnterpriseData(arg As String)
+    ''' <summary>The client is told and sent fresh data unless notify is False, as within a refresh or a catalog removal.</summary>
+    Public Sub RemoveEnterpriseData(arg As String, Optional notify As Boolean = True)
 
         If DataLocked() Then
             WriteToEventLog("Cannot remove data: LanleVel Data folder is locked", EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
@@ -800,18 +804,18 @@ Public Class clsUpdater
             End If
 
             WriteToEventLog("Data Delete Complete", EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
-            If Not isFaulted() Then callback.DeleteComplete()
+            If notify AndAlso Not isFaulted() Then callback.DeleteComplete()
 
         Catch ex As Exception
             WriteToEventLog(ex.ToString, EventLogEntryType.Error, "LanleVel Data Sync Service", "LanleVel Service")
         End Try
 
-        If Not isFaulted() Then
+        If notify AndAlso Not isFaulted() Then
             LoadLocalData()
             callback.PushData(ds.GetXml, ds.GetXmlSchema)
         End If
 
-        ImNotBusy()
+        If notify Then ImNotBusy()
 
     End Sub
 
@@ -1296,6 +1300,7 @@ Public Class clsUpdater
             entInfo_SQL &= $" ({ent_id}, '', '', ''),"
             entData_SQL &= $" ({ent_id}, '{Replace(clsXML.GetVersionFromXML(ent_id), "'", "''")}'),"
         Next
+        If entInfo_SQL.EndsWith("VALUES") Then Return
 
         Dim cnn As SQLiteConnection = MasterDBConnection(True)
         If cnn Is Nothing Then Throw New SQLiteException(SQLiteErrorCode.CantOpen, "Could not connect to local database")

@@ -217,9 +217,10 @@ Public Class clsXML
                 n += 1
             Next
         Catch ex As Exception
-            ' On any failure the error is logged, and the rows read so far are returned, possibly
-            ' none.
+            ' On any failure the error is logged and thrown on: an incomplete list would have every
+            ' local file missing from it deleted.
             WriteToEventLog("Error reading remote manifest.xml - File: " & uri & " - " & ex.ToString, EventLogEntryType.Error, "LanleVel Data Sync Service", "LanleVel Service")
+            Throw
         End Try
 
         Return dt_remote
@@ -606,8 +607,9 @@ Public Class clsXML
                 ' fails while SaveXML holds it for writing.
                 Using fs As New System.IO.FileStream(filename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
                     xmlDoc.Load(fs)
-                    ' Setting retry to 0 ends the loop after a successful load.
+                    ' Setting retry to 0 ends the loop after a successful load, which clears an earlier failure.
                     retry = 0
+                    lastEx = Nothing
                 End Using
             Catch ex As Exception
                 lastEx = ex

@@ -9,7 +9,13 @@ End Enum
 
 ''' <summary>The local machine's accounts; the account files are read on each search.</summary>
 Public Class PrincipalContext
+    Implements IDisposable
+
     Public Sub New(contextType As ContextType)
+    End Sub
+
+    ''' <summary>Nothing is held open: the account files are read whole on each search.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
     End Sub
 End Class
 
@@ -47,7 +53,12 @@ End Class
 
 ''' <summary>Finds the local users whose name is the query's name.</summary>
 Public Class PrincipalSearcher
+    Implements IDisposable
+
     Public Property QueryFilter As Principal
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+    End Sub
 
     Public Function FindAll() As PrincipalSearchResult(Of Principal)
         ' Each line of /etc/passwd is name:password:uid:gid:...
@@ -59,9 +70,12 @@ Public Class PrincipalSearcher
 End Class
 
 Public Class PrincipalSearchResult(Of T)
-    Implements IEnumerable(Of T)
+    Implements IEnumerable(Of T), IDisposable
 
     Private ReadOnly found As List(Of T)
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+    End Sub
 
     Friend Sub New(items As IEnumerable(Of T))
         found = items.ToList
