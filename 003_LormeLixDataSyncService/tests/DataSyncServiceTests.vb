@@ -1,4 +1,6 @@
 Imports System.Data.SQLite
+Imports System.ServiceModel
+Imports Newtonsoft.Json.Linq
 Imports Quartz
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -32,6 +34,84 @@ Public Class DataSyncServiceTests
     End Sub
 
     <Fact>
+    Public Sub DownloadsThatFailEndTheRunAndAreNotInstalled()
+        Dim data As String = NewDataPath()
+        RunHost(String.Join(vbLf, "Register manager", "Wait 10", "GetData", "Wait 120", "Quit"))
+        Dim all As String = File.ReadAllText("download.xml")
+        ' 1002 asked for as 1009, which the server lacks, and one more catalog of an enterprise the API does not list.
+        Dim rows As New DataSet
+        rows.ReadXmlSchema("download.xsd")
+        rows.ReadXml("download.xml")
+        Dim table As DataTable = rows.Tables(0)
+        table.Select("CAT_ID = 1002")(0)("CAT_ID") = 1009
+        Dim stray As DataRow = table.Rows.Add(table.Select("CAT_ID = 1001")(0).ItemArray)
+        stray("CAT_ID") = 9999
+        stray("ENT_ID") = 999
+        rows.WriteXml("failing.xml")
+        ' One data file is already here and current.
+        Directory.CreateDirectory($"{data}\101\Files")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sample\data\101\38b3eff8baf56627478ec76a704e9b52\Files\Files.7z"), $"{data}\101\Files\Files.7z")
+
+        Dim said As String = RunHost(String.Join(vbLf, "Register manager", "Wait 10", "MakeBusy", "Download failing.xml download.xsd", "Wait 180", "Quit"))
+        Assert.Contains("[manager] DownloadsComplete(6, 2)", said)
+        Assert.Contains(", 101, 0, Downloaded)", said)
+        Assert.Contains(", 101, 1001, Imported)", said)
+        Assert.DoesNotContain(", 101, 1009, Imported)", said)
+        Assert.Contains("[manager] TotalComplete()", said)
+        Assert.False(isBusy())
+
+        ' The data server cannot give the file list: nothing is deleted and the run ends.
+        File.WriteAllText("all.xml", all)
+        Dim saved As String = s3_server
+        s3_server = server & "/missing"
+        Try
+            said = RunHost(String.Join(vbLf, "Register manager", "Wait 10", "MakeBusy", "Download all.xml download.xsd", "Wait 180", "Quit"))
+        Finally
+            s3_server = saved
+        End Try
+        Assert.Contains("[manager] DownloadsComplete(0, 1)", said)
+        Assert.Contains("[manager] TotalComplete()", said)
+        Assert.False(isBusy())
+        Assert.True(File.Exists($"{data}\101\Files\Files.7z"))
+        Assert.True(File.Exists($"{data}\101\Symbols\2D\sink.dwg"))
+    End Sub
+
+    <Fact>
+    Public Sub RefreshKeepsTheNewestVersionAndDropsAnEnterpriseLeftWithoutCatalogs()
+        NewDataPath()
+        Query("INSERT INTO ENT_INFO (ID, ENT_CODE, ENT_NAME, URL) VALUES (101, 'ACME', 'Acme Kitchens', ''), (5, 'E', 'Five', '');" &
+              "INSERT INTO CAT_INFO (CAT_ID, ENT_ID, ORIGIN_CAT_ID, VER) VALUES (1001, 101, 1001, '9.0'), (1004, 101, 1001, '10.0'), (51, 5, 51, '1.0');" &
+              "INSERT INTO CAT_DESC VALUES (1001, 1, 'Base Cabinets', ''), (1004, 1, 'Base Cabinets', ''), (51, 1, 'A', '');")
+        ' The API lists Base Cabinets in versions 9.0 (1001) and 10.0 (1004), and no catalog 51.
+        Dim sample As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sample", "datawarehouse")
+        Dim api As String = Directory.CreateDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sample", "versions", "datawarehouse")).FullName
+        File.Copy(Path.Combine(sample, "getEnterprises.php"), Path.Combine(api, "getEnterprises.php"), True)
+        Dim catalogs As JObject = JObject.Parse(File.ReadAllText(Path.Combine(sample, "getCatalogs.php")))
+        catalogs("data")(0)("VER") = "9.0"
+        catalogs("data")(1)("CAT_ID") = 1004
+        catalogs("data")(1)("ORIGIN_CAT_ID") = 1001
+        catalogs("data")(1)("VER") = "10.0"
+        File.WriteAllText(Path.Combine(api, "getCatalogs.php"), catalogs.ToString)
+        Dim settings = LormeLix.DataSyncService.My.MySettings.Default
+        settings("ApiServer") = server & "/versions"
+        settings.CatalogRetention = 1
+        Dim said As String
+        Try
+            said = RunHost(String.Join(vbLf, "Register manager", "Wait 10", "GetData", "Wait 120", "Quit"))
+        Finally
+            settings("ApiServer") = server
+            settings.CatalogRetention = 2
+        End Try
+
+        Assert.Equal({"1004"}, Query("SELECT CAT_ID FROM CAT_INFO"))
+        Assert.Equal({"101"}, Query("SELECT ID FROM ENT_INFO"))
+        Assert.Equal("Installed", ds.Tables("MAIN").Select("CAT_ID = '1004'")(0)("status"))
+        ' Within the refresh the client is not told of a removal, and the service stays busy until the end.
+        Assert.DoesNotContain("DeleteComplete", said)
+        Assert.Equal(1, Split(said, "isBusy(False)").Length - 1)
+    End Sub
+
+    <Fact>
     Public Sub ClientsRegisterAndLeave()
         m_callbackList.Clear()
         Dim said As String = RunHost(String.Join(vbLf, "Register first", "Wait 10", "Register second", "Wait 10", "MakeBusy", "Wait 10",
@@ -42,6 +122,31 @@ Public Class DataSyncServiceTests
         CType(callback, System.ServiceModel.ICommunicationObject).Close()
         Assert.Empty(m_callbackList)
         Assert.True(isFaulted())
+
+        ' A client that comes back on a new session keeps its place when the old session closes.
+        Dim service As IDataSync = New DataSyncService
+        Dim firstOld As New DataSyncHost.ClientChannel("first"), first As New DataSyncHost.ClientChannel("first"), second As New DataSyncHost.ClientChannel("second")
+        OperationContext.Current = New OperationContext(firstOld.Channel)
+        service.Register("first")
+        OperationContext.Current = New OperationContext(first.Channel)
+        service.Register("first")
+        OperationContext.Current = New OperationContext(second.Channel)
+        service.Register("second")
+        firstOld.Channel.Close()
+        Assert.Equal({"first", "second"}, m_callbackList.Select(Function(c) c.SystemName))
+        ' A refresh asked for by the first client goes to it, not to the last one registered.
+        ds = New DataSet
+        ds.Tables.Add("CACHED").Columns.Add("ID")
+        LormeLix.DataSyncService.My.MySettings.Default.LastUpdateCheck = Date.Now
+        OperationContext.Current = New OperationContext(first.Channel)
+        Dim output As New StringWriter, console As TextWriter = System.Console.Out
+        System.Console.SetOut(output)
+        Try
+            service.CachedRefresh()
+        Finally
+            System.Console.SetOut(console)
+        End Try
+        Assert.StartsWith("[first] PushData(CACHED: 0)", output.ToString)
     End Sub
 
     <Fact>
@@ -123,6 +228,10 @@ Public Class DataSyncServiceTests
             Dim said As String = RunHost(String.Join(vbLf, "Register manager", "Wait 10", "GetData", "Wait 60", "Quit"))
             Assert.Contains("[manager] UpdateRequired(A newer server version 1.0.0.0 is published; this is 0.9., LanleVelDataSyncSetup-1.0.0.0.msi)", said)
             Assert.DoesNotContain("PushData", said)
+            Assert.False(isBusy())
+            ' The scheduled catalog update stops the same way.
+            Call New clsUpdater().Update()
+            Assert.False(isBusy())
         Finally
             installed_version = saved
         End Try

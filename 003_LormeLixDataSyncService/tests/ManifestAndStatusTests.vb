@@ -42,6 +42,9 @@ Public Class ManifestAndStatusTests
         clsXML.UpdateXML("7", "Seven Data", "S", "2.0", root)
         File.Delete($"{root}\7\Files\Files.7z")
         Assert.Equal({"oak.jpg"}, clsXML.GetLocalFiles("7", root).Rows.Cast(Of DataRow).Select(Function(r) r("name")))
+        ' A manifest held open by a writer is read once the writer lets go.
+        Dim writer As New FileStream($"{root}\7\manifest.xml", FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+        Task.Delay(150).ContinueWith(Sub(t) writer.Dispose())
         Assert.Equal("Seven", clsXML.ReadXML($"{root}\7\manifest.xml").SelectSingleNode("enterprise/name").InnerText)
     End Sub
 
