@@ -139,14 +139,7 @@ Public Class DataSyncServiceTests
         ds.Tables.Add("CACHED").Columns.Add("ID")
         LormeLix.DataSyncService.My.MySettings.Default.LastUpdateCheck = Date.Now
         OperationContext.Current = New OperationContext(first.Channel)
-        Dim output As New StringWriter, console As TextWriter = System.Console.Out
-        System.Console.SetOut(output)
-        Try
-            service.CachedRefresh()
-        Finally
-            System.Console.SetOut(console)
-        End Try
-        Assert.StartsWith("[first] PushData(CACHED: 0)", output.ToString)
+        Assert.StartsWith("[first] PushData(CACHED: 0)", Told(AddressOf service.CachedRefresh))
     End Sub
 
     <Fact>

@@ -53,11 +53,16 @@ Public Module ServiceFixture
 
     ''' <summary>Runs host commands as DataSyncHost does and returns what the client was told.</summary>
     Public Function RunHost(commands As String) As String
+        Return Told(Sub() DataSyncHost.DataSyncHost.Run(New StringReader(commands)))
+    End Function
+
+    ''' <summary>Runs the operation and returns what the clients were told meanwhile.</summary>
+    Public Function Told(operation As Action) As String
         Dim output As New StringWriter
         Dim console As TextWriter = System.Console.Out
         System.Console.SetOut(output)
         Try
-            DataSyncHost.DataSyncHost.Run(New StringReader(commands))
+            operation()
         Finally
             System.Console.SetOut(console)
         End Try
