@@ -120,9 +120,9 @@ Public Class clsUpdater
             data_updates = data_remote.Clone
             data_updates.TableName = "DATA_UPDATES"
             'Sort the enterprises
-            Dim DataView = New DataView(ent_remote)
-            DataView.Sort = "ENT_NAME ASC"
-            ent_remote = DataView.ToTable
+            Dim entView = New DataView(ent_remote)
+            entView.Sort = "ENT_NAME ASC"
+            ent_remote = entView.ToTable
 
             main_dt = CreateMainTable()
 
@@ -197,22 +197,22 @@ Public Class clsUpdater
                 Else
                     '     Local and Remote entries Exist
                     ' highest remote version that doesn't match 
-                    Dim rema = _remote(0)
-                    Dim loca = _local(0)
-                    Dim rv As String = loca("VER")
-                    Dim rv2 As String = rema("VER")
-                    Dim xa As New Version(rv)
-                    Dim yb As New Version(rv2)
-                    Dim result As Integer = xa.CompareTo(yb)
+                    Dim remoteRow = _remote(0)
+                    Dim localRow = _local(0)
+                    Dim localVer As String = localRow("VER")
+                    Dim remoteVer As String = remoteRow("VER")
+                    Dim localVersion As New Version(localVer)
+                    Dim remoteVersion As New Version(remoteVer)
+                    Dim result As Integer = localVersion.CompareTo(remoteVersion)
                     If result > 0 Then
                         ' No Change
                     ElseIf result < 0 Then
-                        rema("status") = "Update Required"
-                        difTable.Rows.Add(rema.ItemArray)
-                        cat_updates.Rows.Add(rema.ItemArray)
-                        status.Rows.Add(rema.ItemArray)
+                        remoteRow("status") = "Update Required"
+                        difTable.Rows.Add(remoteRow.ItemArray)
+                        cat_updates.Rows.Add(remoteRow.ItemArray)
+                        status.Rows.Add(remoteRow.ItemArray)
                     Else
-                        Dim tempRow = difTable.Rows.Add(loca.ItemArray)
+                        Dim tempRow = difTable.Rows.Add(localRow.ItemArray)
                         tempRow("status") = "Installed"
                     End If
                 End If
@@ -236,10 +236,10 @@ Public Class clsUpdater
                     End If
                 Else
                     ' has local data from enterprise
-                    Dim Local = _local(0)
-                    Dim rv As String = Local("VER")
-                    Dim rv2 As String = cat("VER")
-                    If rv <> rv2 Then
+                    Dim localRow = _local(0)
+                    Dim localVer As String = localRow("VER")
+                    Dim remoteVer As String = cat("VER")
+                    If localVer <> remoteVer Then
                         ' Update because versions are different
                         cat("status") = "Update Required"
                         difTable.Rows.Add(cat.ItemArray)
@@ -593,7 +593,7 @@ Public Class clsUpdater
 
         Dim strUpd As String = ""
         Dim strUpd_compare As String = ""
-        Dim SQL As String = ""
+        Dim deletedIds As String = ""
         Dim updatedCats As String = ""
         Dim entIds As New HashSet(Of String)
         Try
@@ -616,9 +616,9 @@ Public Class clsUpdater
                         strUpd = DeleteCatalogStatement(row("CAT_ID").ToString)
                         updatedCats &= strUpd
                         entIds.Add(row("ENT_ID").ToString)
-                        SQL &= row("CAT_ID") & ","
+                        deletedIds &= row("CAT_ID") & ","
                         'Delete Catalog File
-                        Dim path As String = $"{data_path}\\{row("ENT_ID")}\\Catalogs\\{row("CAT_ID")}.db"
+                        Dim path As String = $"{data_path}\{row("ENT_ID")}\Catalogs\{row("CAT_ID")}.db"
                         Try
                             File.Delete(path)
                         Catch ex As Exception
@@ -670,18 +670,18 @@ Public Class clsUpdater
                         For n = catalogs_to_keep To catalogs_available_for_deletion
                             Dim catdisable = CStr(localCatalogs(n)("DISABLE"))
                             If catdisable = 4 Then Continue For
-                            Dim catcatid = CStr(localCatalogs(n)("CAT_ID"))
-                            Dim catcatname = CStr(localCatalogs(n)("CAT_NAME"))
-                            Dim catcatver = CStr(localCatalogs(n)("VER"))
+                            Dim catid = CStr(localCatalogs(n)("CAT_ID"))
+                            Dim catname = CStr(localCatalogs(n)("CAT_NAME"))
+                            Dim catver = CStr(localCatalogs(n)("VER"))
                             localCatalogs(n)("DISABLE") = 3
                             If Not DataLocked() Then
-                                strUpd = DeleteCatalogStatement(catcatid)
+                                strUpd = DeleteCatalogStatement(catid)
                                 entIds.Add(localCatalogs(n)("ENT_ID").ToString)
-                                SQL &= catcatid & ","
+                                deletedIds &= catid & ","
                                 updatedCats &= strUpd
-                                delcatprevcleanupmsg &= $"{catcatid} - {catcatname} - {catcatver}{vbCrLf} "
+                                delcatprevcleanupmsg &= $"{catid} - {catname} - {catver}{vbCrLf} "
                                 'Delete Catalog File
-                                Dim path As String = $"{data_path}\\{entid}\\Catalogs\\{catcatid}.db"
+                                Dim path As String = $"{data_path}\{entid}\Catalogs\{catid}.db"
                                 Try
                                     File.Delete(path)
                                 Catch ex As Exception
@@ -712,8 +712,8 @@ Public Class clsUpdater
                 End Using
             End If
 
-            If SQL <> "" Then
-                For Each dr As DataRow In cat_local.Select($"CAT_ID IN ({SQL.TrimEnd(",")})")
+            If deletedIds <> "" Then
+                For Each dr As DataRow In cat_local.Select($"CAT_ID IN ({deletedIds.TrimEnd(",")})")
                     dr.Delete()
                 Next
                 cat_local.AcceptChanges()
@@ -725,21 +725,21 @@ Public Class clsUpdater
 
     End Sub
 
-    Private Sub RemoveEnterprisesIfNecessary(ByRef coll As ICollection(Of String), ByRef cnn As SQLiteConnection)
-        Dim sql As String = ""
-        Dim remove_sql As String = ""
+    Private Sub RemoveEnterprisesIfNecessary(coll As ICollection(Of String), cnn As SQLiteConnection)
+        Dim remove_data As String = ""
+        Dim remove_ids As String = ""
         For Each ent_id In coll
             If Not AnyResults($"SELECT CAT_ID FROM cat_info WHERE ENT_ID={ent_id};", cnn) Then
-                sql &= ent_id & ";0;0|"
-                remove_sql &= ent_id & ","
+                remove_data &= ent_id & ";0;0|"
+                remove_ids &= ent_id & ","
             End If
         Next
-        If sql <> "" Then
-            RemoveEnterpriseData(sql.TrimEnd("|"), False)
-            Using cmd As New SQLiteCommand($"DELETE FROM ent_info WHERE ID IN ({remove_sql.TrimEnd(",")});", cnn)
+        If remove_data <> "" Then
+            RemoveEnterpriseData(remove_data.TrimEnd("|"), False)
+            Using cmd As New SQLiteCommand($"DELETE FROM ent_info WHERE ID IN ({remove_ids.TrimEnd(",")});", cnn)
                 cmd.ExecuteNonQuery()
             End Using
-            For Each dr As DataRow In ent_local.Select($"ID IN ({remove_sql.TrimEnd(",")})")
+            For Each dr As DataRow In ent_local.Select($"ID IN ({remove_ids.TrimEnd(",")})")
                 dr.Delete()
             Next
             ent_local.AcceptChanges()
@@ -766,7 +766,7 @@ Public Class clsUpdater
 
         WriteToEventLog("Prepare Data for removal", EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
 
-        Dim strUpd As String = ""
+        Dim removedIds As String = ""
 
         Try
 
@@ -774,10 +774,8 @@ Public Class clsUpdater
             For Each item As String In arg.Split("|")
                 Dim Parts As String() = item.Split(";")
                 Dim entId As String = Parts(0)
-                Dim latestVerId As String = Parts(1)
-                Dim currentVerId As String = Parts(2)
                 If Not ULong.TryParse(entId, Nothing) Then Continue For
-                strUpd &= entId & ","
+                removedIds &= entId & ","
                 Dim my_dir As String = data_path & "\" & entId
                 If Directory.Exists(my_dir) Then
                     WriteToEventLog("Deleting directory " & my_dir, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
@@ -787,8 +785,8 @@ Public Class clsUpdater
                 End If
             Next
 
-            If strUpd <> "" Then
-                Dim entList = strUpd.TrimEnd(",")
+            If removedIds <> "" Then
+                Dim entList = removedIds.TrimEnd(",")
                 Dim cnn As SQLiteConnection = MasterDBConnection(True)
                 If cnn Is Nothing Then Throw New SQLiteException(SQLiteErrorCode.CantOpen, "Could not connect to local database")
                 Using cnn
@@ -1192,10 +1190,9 @@ Public Class clsUpdater
         For Each item As String In arg.Split("|")
             Dim me_parts As String() = item.Split(";")
             Dim entId As String = me_parts(0)
-            Dim latestId As String = me_parts(1)
-            Dim currId As String = me_parts(2)
-            If Not ULong.TryParse(entId, Nothing) OrElse Not ULong.TryParse(latestId, Nothing) Then Continue For
-            If latestId <> "0" Then repos.Add(item)
+            Dim catId As String = me_parts(1)
+            If Not ULong.TryParse(entId, Nothing) OrElse Not ULong.TryParse(catId, Nothing) Then Continue For
+            If catId <> "0" Then repos.Add(item)
             If entId <> "0" Then entIds.Add(entId)
         Next
 
@@ -1211,14 +1208,13 @@ Public Class clsUpdater
                     Dim me_parts As String() = item.Split(";")
                     Dim entId As String = me_parts(0)
                     Dim catId As String = me_parts(1)
-                    Dim latestVer As String = me_parts(2)
 
                     'Get the SQL Statement
                     Dim strUpd As String = DeleteCatalogStatement(catId)
                     SQL &= strUpd
 
                     'Delete Catalog File
-                    Dim path As String = $"{data_path}\\{entId}\\Catalogs\\{catId}.db"
+                    Dim path As String = $"{data_path}\{entId}\Catalogs\{catId}.db"
                     Try
                         File.Delete(path)
                     Catch ex As Exception
@@ -1273,7 +1269,7 @@ Public Class clsUpdater
     Private Sub MigrateEnterprises()
         Dim path As String = ""
         path &= Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
-        path &= "\\LanleVel\\tmp_ent_migration.txt"
+        path &= "\LanleVel\tmp_ent_migration.txt"
 
         'Check for the file
         If Not File.Exists(path) Then Return
@@ -1356,7 +1352,7 @@ Public Class clsUpdater
     End Sub
 
     Private Function GetLogosVersion() As String
-        Dim logoVersionPath As Object = logos_path & "\logos"
+        Dim logoVersionPath As String = logos_path & "\logos"
 
         'Check for the file
         If Not System.IO.File.Exists(logoVersionPath) Then Return ""
@@ -1368,7 +1364,7 @@ Public Class clsUpdater
     End Function
 
     Private Sub SaveLogosVersion(ByVal ver As String)
-        Dim logosFile As Object = logos_path & "\logos"
+        Dim logosFile As String = logos_path & "\logos"
         If Not System.IO.Directory.Exists(logos_path) Then
             System.IO.Directory.CreateDirectory(logos_path)
         End If
