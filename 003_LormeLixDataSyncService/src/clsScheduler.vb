@@ -68,7 +68,7 @@ Public Class clsScheduler
         Dim fn As String
         fn = ""
         fn &= Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
-        fn &= "\\LanleVel\\tmp_ent_migration.txt"
+        fn &= "\LanleVel\tmp_ent_migration.txt"
 
         ' Only the file's presence is checked, and this method does not remove it. Each call made
         ' while it exists fires an extra catalog update on top of the daily one.
@@ -116,9 +116,6 @@ Public Class clsScheduler
         Implements IJob
 
         Public Function Execute(context As IJobExecutionContext) As Task Implements IJob.Execute
-            Dim ID As String
-            ID = context.JobDetail.JobDataMap.GetInt("ID").ToString
-
             Dim Name As String
             Name = context.JobDetail.Description
 
@@ -142,9 +139,6 @@ Public Class clsScheduler
         Implements IJob
 
         Public Function Execute(context As IJobExecutionContext) As Task Implements IJob.Execute
-            Dim ID As String
-            ID = context.JobDetail.JobDataMap.GetInt("ID").ToString
-
             Dim Name As String
             Name = context.JobDetail.Description
 
@@ -205,20 +199,20 @@ Public Class clsScheduler
     Async Function DeleteJobs() As Task
         sched = Await schedFact.GetScheduler
 
-        Dim CatalogUpdateJob As JobKey
-        Dim SoftwareUpdateJob As JobKey
+        Dim catalogJobKey As JobKey
+        Dim softwareJobKey As JobKey
 
-        CatalogUpdateJob = New JobKey("Job1", "Group")
-        SoftwareUpdateJob = New JobKey("Job2", "Group")
+        catalogJobKey = New JobKey("Job1", "Group")
+        softwareJobKey = New JobKey("Job2", "Group")
 
-        If Await sched.CheckExists(CatalogUpdateJob) = True Then
-            WriteToEventLog("Deleting Scheduled Job: " & CatalogUpdateJob.Name, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
-            Await sched.DeleteJob(CatalogUpdateJob)
+        If Await sched.CheckExists(catalogJobKey) = True Then
+            WriteToEventLog("Deleting Scheduled Job: " & catalogJobKey.Name, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+            Await sched.DeleteJob(catalogJobKey)
         End If
 
-        If Await sched.CheckExists(SoftwareUpdateJob) = True Then
-            WriteToEventLog("Deleting Scheduled Job: " & SoftwareUpdateJob.Name, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
-            Await sched.DeleteJob(SoftwareUpdateJob)
+        If Await sched.CheckExists(softwareJobKey) = True Then
+            WriteToEventLog("Deleting Scheduled Job: " & softwareJobKey.Name, EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+            Await sched.DeleteJob(softwareJobKey)
         End If
     End Function
 
@@ -258,16 +252,12 @@ Public Class clsScheduler
     End Sub
 
     Public Async Sub GetScheduledJobs()
-        Dim mysjs As ArrayList
-
         Dim jobGroupNames As IReadOnlyCollection(Of String)
         Dim jobKeys As IReadOnlyCollection(Of JobKey)
         Dim jobDetail As IJobDetail
         Dim triggers As IReadOnlyCollection(Of Quartz.ITrigger)
 
         Try
-            mysjs = New ArrayList
-
             jobGroupNames = Await sched.GetJobGroupNames
             For Each item In jobGroupNames
                 ' GroupContains matches every group whose name contains this text, not only the
