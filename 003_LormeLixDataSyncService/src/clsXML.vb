@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Xml
 Imports System.Threading
 Imports System.Collections.Generic
-Imports LanleVel.Main
 Imports System.Data
 Imports System.Net
 
@@ -24,14 +23,14 @@ Public Class clsXML
     Private Shared swatchesfile As String = ""
 
     ''' <summary>
-    ''' Builds the list of files to download by comparing a local table (dt1) with a remote table
-    ''' (dt2), both shaped like the output of GetLocalFiles and GetRemoteFiles. Rows are matched on
+    ''' Builds the list of files to download by comparing a local table (dt_local) with a remote table
+    ''' (dt_remote), both shaped like the output of GetLocalFiles and GetRemoteFiles. Rows are matched on
     ''' the bare file name only, across all folders. Local rows with no remote match are not
     ''' returned here; GetDeleteFiles returns those.
     ''' </summary>
-    Public Shared Function GetComparedFiles(dt1 As DataTable, dt2 As DataTable) As DataTable
-        Dim dt3 As New DataTable
-        With dt3.Columns
+    Public Shared Function GetComparedFiles(dt_local As DataTable, dt_remote As DataTable) As DataTable
+        Dim dt_compared As New DataTable
+        With dt_compared.Columns
             .Add("entid")
             .Add("catid")
             .Add("filename")
@@ -43,14 +42,14 @@ Public Class clsXML
         Dim FilterStr As String = ""
 
         Try
-            For Each dr As DataRow In dt2.Rows
+            For Each dr As DataRow In dt_remote.Rows
                 ' Single quotes are doubled so that a name such as O'Neil.png gives the valid
                 ' filter name='O''Neil.png'.
                 FilterStr = String.Format("name='{0}'", dr("name").replace("'", "''"))
-                Dim drResults As DataRow() = dt1.Select(FilterStr)
+                Dim drResults As DataRow() = dt_local.Select(FilterStr)
                 If drResults.Count = 0 Then
                     'File not present, must be added
-                    dt3.Rows.Add(dr("entid"), 0, dr("filename"), dr("entid") & "\" & dr("path"), dr("checksum"), dr("filesize"))
+                    dt_compared.Rows.Add(dr("entid"), 0, dr("filename"), dr("entid") & "\" & dr("path"), dr("checksum"), dr("filesize"))
                 Else
                     ' If more than one local row has the same name, only the first match's
                     ' checksum is compared.
@@ -58,11 +57,11 @@ Public Class clsXML
                     Dim checksum2 As String = dr("checksum")
                     If checksum1 <> checksum2 Then
                         'Checksum different, must be updated
-                        dt3.Rows.Add(dr("entid"), 0, dr("filename"), dr("entid") & "\" & dr("path"), dr("checksum"), dr("filesize"))
+                        dt_compared.Rows.Add(dr("entid"), 0, dr("filename"), dr("entid") & "\" & dr("path"), dr("checksum"), dr("filesize"))
                     End If
                 End If
             Next
-            Return dt3
+            Return dt_compared
         Catch ex As Exception
             ' Logs the last filter built, which identifies the row that was being processed when
             ' the error occurred.
@@ -72,22 +71,22 @@ Public Class clsXML
     End Function
 
     ''' <summary>
-    ''' Returns the "filename" value of each local row (dt1) whose name is absent from the remote
-    ''' table (dt2). When the input comes from GetLocalFiles, that value is the full local path.
+    ''' Returns the "filename" value of each local row (dt_local) whose name is absent from the remote
+    ''' table (dt_remote). When the input comes from GetLocalFiles, that value is the full local path.
     ''' </summary>
-    Public Shared Function GetDeleteFiles(dt1 As DataTable, dt2 As DataTable) As List(Of String)
-        Dim dt3 As New List(Of String)
+    Public Shared Function GetDeleteFiles(dt_local As DataTable, dt_remote As DataTable) As List(Of String)
+        Dim delete_files As New List(Of String)
         Dim FilterStr As String = ""
 
-        For Each dr As DataRow In dt1.Rows
+        For Each dr As DataRow In dt_local.Rows
             FilterStr = String.Format("name='{0}'", dr("name").replace("'", "''"))
-            Dim drResults As DataRow() = dt2.Select(FilterStr)
+            Dim drResults As DataRow() = dt_remote.Select(FilterStr)
             If drResults.Count = 0 Then
-                dt3.Add(dr("filename"))
+                delete_files.Add(dr("filename"))
             End If
         Next
 
-        Return dt3
+        Return delete_files
     End Function
 
     ''' <summary>
@@ -96,7 +95,7 @@ Public Class clsXML
     ''' before it are returned.
     ''' </summary>
     Public Shared Function GetLocalFiles(_id As String, root_folder As String) As DataTable
-        Dim xDoc As New XmlDocument
+        Dim xDoc As XmlDocument
         Dim dt_local As New DataTable
 
         With dt_local.Columns
@@ -140,13 +139,11 @@ Public Class clsXML
                     Dim checksum As String = xNode2.SelectSingleNode("checksum").InnerText
                     Dim filesize As UInt64 = Convert.ToUInt64(xNode2.SelectSingleNode("filesize").InnerText)
 
-                    Dim filepath As String = ""
-                    filepath = String.Format("{0}\{1}\{2}\{3}", root_folder, _id, paths(n).Replace("/", "\"), name)
+                    Dim filepath As String = String.Format("{0}\{1}\{2}\{3}", root_folder, _id, paths(n).Replace("/", "\"), name)
 
                     ' Entries listed in the manifest but missing on disk are left out. They then
                     ' have no local match in GetComparedFiles and are downloaded again.
-                    If File.Exists(filepath) = False Then
-                    Else
+                    If File.Exists(filepath) Then
                         dt_local.Rows.Add(name, "", checksum, filesize, filepath, paths(n).Replace("/", "\"), _id)
                     End If
                 Next
@@ -209,9 +206,7 @@ Public Class clsXML
                     Dim name As String = xNode2.Attributes(0).Value
                     Dim checksum As String = xNode2.SelectSingleNode("checksum").InnerText
                     Dim filesize As UInt64 = Convert.ToUInt64(xNode2.SelectSingleNode("filesize").InnerText)
-                    Dim filepath As String = ""
-
-                    filepath = String.Format("data/{0}/{1}/{2}/{3}", _id, EnterpriseHash(_id), paths(n), name)
+                    Dim filepath As String = String.Format("data/{0}/{1}/{2}/{3}", _id, EnterpriseHash(_id), paths(n), name)
                     dt_remote.Rows.Add(name, "", checksum, filesize, filepath, paths(n).Replace("/", "\"), _id)
                 Next
                 n += 1
@@ -233,14 +228,13 @@ Public Class clsXML
     Public Shared Function GetLocalIDs(root_folder As String) As List(Of String)
         Dim local_ids As New List(Of String)
         For Each dir As String In Directory.GetDirectories(root_folder)
-            Dim fullpath As String = Path.GetFileName(dir)
-            Dim filename As String = Path.GetFileName(fullpath)
+            Dim foldername As String = Path.GetFileName(dir)
 
-            If IsNumeric(filename) Then
+            If IsNumeric(foldername) Then
                 'See if ID exists in remote ents table
-                Dim drResults As DataRow() = ent_remote.Select(String.Format("ID='{0}' AND HasSymbols=True", filename))
+                Dim drResults As DataRow() = ent_remote.Select(String.Format("ID='{0}' AND HasSymbols=True", foldername))
                 If drResults.Count > 0 Then
-                    local_ids.Add(fullpath)
+                    local_ids.Add(foldername)
                 End If
             End If
         Next
@@ -277,8 +271,7 @@ Public Class clsXML
             Dim xmlFile As String = String.Format("{0}\{1}\manifest.xml", rootfolder, id)
             UpdatePaths(rootfolder, id)
 
-            Dim dDoc As XmlDocument = New XmlDocument
-            dDoc = ReadXML(xmlFile)
+            Dim dDoc As XmlDocument = ReadXML(xmlFile)
 
             Dim xNode As XmlNode
             xNode = dDoc.SelectSingleNode("enterprise/name")
@@ -305,29 +298,29 @@ Public Class clsXML
                 ' archive.
                 Dim files As String() = Directory.GetFiles(paths(i))
 
-                Dim el1 As XmlElement = dDoc.CreateElement(names(i))
-                xNode.AppendChild(el1)
+                Dim section As XmlElement = dDoc.CreateElement(names(i))
+                xNode.AppendChild(section)
 
                 For Each filepath As String In files
 
                     Dim filename As String = Path.GetFileName(filepath)
-                    Dim fInfo1 As FileInfo = My.Computer.FileSystem.GetFileInfo(filepath)
+                    Dim fInfo As FileInfo = My.Computer.FileSystem.GetFileInfo(filepath)
 
-                    Dim el2 As XmlElement = dDoc.CreateElement("file")
-                    el2.SetAttribute("name", filename)
-                    el1.AppendChild(el2)
+                    Dim fileElem As XmlElement = dDoc.CreateElement("file")
+                    fileElem.SetAttribute("name", filename)
+                    section.AppendChild(fileElem)
 
-                    Dim el3 As XmlElement = dDoc.CreateElement("checksum")
-                    el2.AppendChild(el3)
+                    Dim checksumElem As XmlElement = dDoc.CreateElement("checksum")
+                    fileElem.AppendChild(checksumElem)
 
-                    Dim el3_1 As XmlText = dDoc.CreateTextNode(GetMD5(filepath))
-                    el3.AppendChild(el3_1)
+                    Dim checksumText As XmlText = dDoc.CreateTextNode(GetMD5(filepath))
+                    checksumElem.AppendChild(checksumText)
 
-                    Dim el4 As XmlElement = dDoc.CreateElement("filesize")
-                    el2.AppendChild(el4)
+                    Dim sizeElem As XmlElement = dDoc.CreateElement("filesize")
+                    fileElem.AppendChild(sizeElem)
 
-                    Dim el4_1 As XmlText = dDoc.CreateTextNode(fInfo1.Length)
-                    el4.AppendChild(el4_1)
+                    Dim sizeText As XmlText = dDoc.CreateTextNode(fInfo.Length)
+                    sizeElem.AppendChild(sizeText)
                 Next
             Next
 
@@ -335,35 +328,35 @@ Public Class clsXML
             paths = {sym2Dfolder, sym3Dfolder}
             names = {"symbols2d", "symbols3d"}
 
-            Dim el5 As XmlElement = dDoc.CreateElement("symbols")
-            xNode.AppendChild(el5)
+            Dim symbolsElem As XmlElement = dDoc.CreateElement("symbols")
+            xNode.AppendChild(symbolsElem)
 
             For i As Integer = 0 To paths.Count - 1
                 Dim files As String() = Directory.GetFiles(paths(i))
 
-                Dim el1 As XmlElement = dDoc.CreateElement(names(i))
-                el5.AppendChild(el1)
+                Dim section As XmlElement = dDoc.CreateElement(names(i))
+                symbolsElem.AppendChild(section)
 
                 For Each filepath As String In files
 
                     Dim filename As String = Path.GetFileName(filepath)
-                    Dim fInfo1 As FileInfo = My.Computer.FileSystem.GetFileInfo(filepath)
+                    Dim fInfo As FileInfo = My.Computer.FileSystem.GetFileInfo(filepath)
 
-                    Dim el2 As XmlElement = dDoc.CreateElement("file")
-                    el2.SetAttribute("name", filename)
-                    el1.AppendChild(el2)
+                    Dim fileElem As XmlElement = dDoc.CreateElement("file")
+                    fileElem.SetAttribute("name", filename)
+                    section.AppendChild(fileElem)
 
-                    Dim el3 As XmlElement = dDoc.CreateElement("checksum")
-                    el2.AppendChild(el3)
+                    Dim checksumElem As XmlElement = dDoc.CreateElement("checksum")
+                    fileElem.AppendChild(checksumElem)
 
-                    Dim el3_1 As XmlText = dDoc.CreateTextNode(GetMD5(filepath))
-                    el3.AppendChild(el3_1)
+                    Dim checksumText As XmlText = dDoc.CreateTextNode(GetMD5(filepath))
+                    checksumElem.AppendChild(checksumText)
 
-                    Dim el4 As XmlElement = dDoc.CreateElement("filesize")
-                    el2.AppendChild(el4)
+                    Dim sizeElem As XmlElement = dDoc.CreateElement("filesize")
+                    fileElem.AppendChild(sizeElem)
 
-                    Dim el4_1 As XmlText = dDoc.CreateTextNode(fInfo1.Length)
-                    el4.AppendChild(el4_1)
+                    Dim sizeText As XmlText = dDoc.CreateTextNode(fInfo.Length)
+                    sizeElem.AppendChild(sizeText)
                 Next
             Next
 
@@ -388,7 +381,7 @@ Public Class clsXML
 
             If File.Exists(manifestPath) = True Then File.Delete(manifestPath)
 
-            Dim fInfo1 As FileInfo
+            Dim fInfo As FileInfo
             Dim settings As New XmlWriterSettings
             With settings
                 .Indent = True
@@ -409,81 +402,81 @@ Public Class clsXML
                     ' handle this by skipping missing nodes.
                     If File.Exists(filesfile) = True Then
                         .WriteStartElement("files")
-                        fInfo1 = My.Computer.FileSystem.GetFileInfo(filesfile)
+                        fInfo = My.Computer.FileSystem.GetFileInfo(filesfile)
                         .WriteStartElement("file")
                         .WriteStartAttribute("name")
-                        .WriteValue(fInfo1.Name)
+                        .WriteValue(fInfo.Name)
                         .WriteEndAttribute()
                         .WriteElementString("checksum", GetMD5(filesfile))
-                        .WriteElementString("filesize", fInfo1.Length)
+                        .WriteElementString("filesize", fInfo.Length)
                         .WriteEndElement()
                         .WriteEndElement()
                     End If
 
                     If File.Exists(imagesfile) = True Then
                         .WriteStartElement("images")
-                        fInfo1 = My.Computer.FileSystem.GetFileInfo(imagesfile)
+                        fInfo = My.Computer.FileSystem.GetFileInfo(imagesfile)
                         .WriteStartElement("file")
                         .WriteStartAttribute("name")
-                        .WriteValue(fInfo1.Name)
+                        .WriteValue(fInfo.Name)
                         .WriteEndAttribute()
                         .WriteElementString("checksum", GetMD5(imagesfile))
-                        .WriteElementString("filesize", fInfo1.Length)
+                        .WriteElementString("filesize", fInfo.Length)
                         .WriteEndElement()
                         .WriteEndElement()
                     End If
 
                     If File.Exists(materialsfile) = True Then
                         .WriteStartElement("materials")
-                        fInfo1 = My.Computer.FileSystem.GetFileInfo(materialsfile)
+                        fInfo = My.Computer.FileSystem.GetFileInfo(materialsfile)
                         .WriteStartElement("file")
                         .WriteStartAttribute("name")
-                        .WriteValue(fInfo1.Name)
+                        .WriteValue(fInfo.Name)
                         .WriteEndAttribute()
                         .WriteElementString("checksum", GetMD5(materialsfile))
-                        .WriteElementString("filesize", fInfo1.Length)
+                        .WriteElementString("filesize", fInfo.Length)
                         .WriteEndElement()
                         .WriteEndElement()
                     End If
 
                     If File.Exists(swatchesfile) = True Then
                         .WriteStartElement("swatches")
-                        fInfo1 = My.Computer.FileSystem.GetFileInfo(swatchesfile)
+                        fInfo = My.Computer.FileSystem.GetFileInfo(swatchesfile)
                         .WriteStartElement("file")
                         .WriteStartAttribute("name")
-                        .WriteValue(fInfo1.Name)
+                        .WriteValue(fInfo.Name)
                         .WriteEndAttribute()
                         .WriteElementString("checksum", GetMD5(swatchesfile))
-                        .WriteElementString("filesize", fInfo1.Length)
+                        .WriteElementString("filesize", fInfo.Length)
                         .WriteEndElement()
                         .WriteEndElement()
                     End If
 
                     .WriteStartElement("symbols")
                     .WriteStartElement("symbols2d")
-                    Dim dInfo1 As New DirectoryInfo(sym2Dfolder)
-                    Dim fileList As FileInfo() = dInfo1.GetFiles()
-                    For Each fInfo1 In fileList
+                    Dim dInfo As New DirectoryInfo(sym2Dfolder)
+                    Dim fileList As FileInfo() = dInfo.GetFiles()
+                    For Each fInfo In fileList
                         .WriteStartElement("file")
                         .WriteStartAttribute("Name")
-                        .WriteValue(fInfo1.Name)
+                        .WriteValue(fInfo.Name)
                         .WriteEndAttribute()
-                        .WriteElementString("checksum", GetMD5(fInfo1.FullName))
-                        .WriteElementString("filesize", fInfo1.Length)
+                        .WriteElementString("checksum", GetMD5(fInfo.FullName))
+                        .WriteElementString("filesize", fInfo.Length)
                         .WriteEndElement()
                     Next
                     .WriteEndElement()
 
                     .WriteStartElement("symbols3d")
-                    dInfo1 = New DirectoryInfo(sym3Dfolder)
-                    fileList = dInfo1.GetFiles()
-                    For Each fInfo1 In fileList
+                    dInfo = New DirectoryInfo(sym3Dfolder)
+                    fileList = dInfo.GetFiles()
+                    For Each fInfo In fileList
                         .WriteStartElement("file")
                         .WriteStartAttribute("name")
-                        .WriteValue(fInfo1.Name)
+                        .WriteValue(fInfo.Name)
                         .WriteEndAttribute()
-                        .WriteElementString("checksum", GetMD5(fInfo1.FullName))
-                        .WriteElementString("filesize", fInfo1.Length)
+                        .WriteElementString("checksum", GetMD5(fInfo.FullName))
+                        .WriteElementString("filesize", fInfo.Length)
                         .WriteEndElement()
                     Next
                     .WriteEndElement()
@@ -511,8 +504,7 @@ Public Class clsXML
         Dim filename As String = String.Format("{0}\{1}\manifest.xml", data_path, id)
         Try
             If IO.File.Exists(filename) = True Then
-                Dim xDoc As New XmlDocument
-                xDoc = ReadXML(filename)
+                Dim xDoc As XmlDocument = ReadXML(filename)
                 Return xDoc.SelectSingleNode("enterprise/version").InnerText
             End If
         Catch ex As Exception
@@ -568,7 +560,7 @@ Public Class clsXML
     Public Shared Sub AddCatalogRecentlyUpdatedXML(ByVal entid As String, ByVal catid As String, ByVal catcode As String, ByVal catname As String, ByVal filepath As String, mydate As String)
         Dim xView As XmlNode = xmlDoc.DocumentElement
         Dim node As XmlNode = xView.SelectSingleNode("/ents/ent[@id='" & entid & "']/cat[@id='" & catid & "']")
-        Dim fInfo1 As New FileInfo(filepath)
+        Dim fInfo As New FileInfo(filepath)
 
         'Make child elements of element
         If node Is Nothing Then
@@ -578,13 +570,13 @@ Public Class clsXML
             elem.SetAttribute("id", catid)
             elem.SetAttribute("code", catcode)
             elem.SetAttribute("name", catname)
-            elem.SetAttribute("filesize", fInfo1.Length)
+            elem.SetAttribute("filesize", fInfo.Length)
             elem.SetAttribute("date", mydate)
             node2.AppendChild(elem)
         Else
             node.Attributes("code").Value = catcode
             node.Attributes("name").Value = catname
-            node.Attributes("filesize").Value = fInfo1.Length
+            node.Attributes("filesize").Value = fInfo.Length
             node.Attributes("date").Value = mydate
         End If
     End Sub
