@@ -79,8 +79,7 @@ Public Class clsDownload
                 End Try
                 ' A catalog zip that already exists is never downloaded again; its presence alone
                 ' counts as up to date.
-                If System.IO.File.Exists(lfile) Then
-                Else
+                If Not System.IO.File.Exists(lfile) Then
                     Dim fi As New DownloadFileInfo
                     fi.URL = url
                     fi.LocalFile = lfile
@@ -148,8 +147,7 @@ Public Class clsDownload
                         Dim localchecksum As String = GetMD5(lfile)
                         ' A matching checksum means the local copy is current, so the file is not
                         ' queued.
-                        If localchecksum = checksum Then
-                        Else
+                        If Not localchecksum = checksum Then
                             count += 1
                             Dim fi As New DownloadFileInfo
                             fi.URL = url
@@ -184,7 +182,7 @@ Public Class clsDownload
             If files.Count <> 0 Then
                 WriteToEventLog("Catalog Download Size: " & FormatBytes(TotalCatalogBytes) & vbNewLine & "Data Download Size: " & FormatBytes(TotalDataBytes) & vbNewLine & "Total Size: " & FormatBytes(TotalCatalogBytes + TotalDataBytes), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
                 If isFaulted() = False Then callback.BusyMessage("Estimated Download Size: " & FormatBytes(TotalCatalogBytes + TotalDataBytes))
-                DownloadFiles2(files)
+                DownloadQueuedFiles(files)
             Else
                 ' Listeners still get ProgressCompleted when there is nothing to download.
                 RaiseEvent ProgressCompleted(0, 0)
@@ -233,7 +231,7 @@ Public Class clsDownload
     ''' Drains the queue one file at a time. TotalDownloads is set from the list before the first
     ''' file starts.
     ''' </summary>
-    Private Sub DownloadFiles2(files As List(Of DownloadFileInfo))
+    Private Sub DownloadQueuedFiles(files As List(Of DownloadFileInfo))
         _downloadUrls.Clear()
         TotalDownloads = files.Count
         For Each x In files
@@ -322,7 +320,7 @@ Public Class clsDownload
                 DownloadErrorHandler(filename, e.Error.ToString, entid.ToString, catid.ToString)
             End If
             ' On cancel, every file still queued counts as an error. Clearing the queue also ends
-            ' the While loop in DownloadFiles2.
+            ' the While loop in DownloadQueuedFiles.
             If e.Cancelled Or isCancelled Then
                 WriteToEventLog("Downloads Cancelled", EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
                 ErrorDownloads += _downloadUrls.Count
@@ -409,11 +407,9 @@ Public Class clsDownload
             Try
                 If status.Rows.Count = 0 Then Return
                 Dim f() As DataRow = status.Select($"CAT_ID='{catid}' And ENT_ID='{entid}'")
-                If f.Count = 0 Then
-                Else
+                If f.Count <> 0 Then
                     Dim sr As DataRow = f.First
-                    If sr Is Nothing Then
-                    Else
+                    If sr IsNot Nothing Then
                         sr("status") = "Error"
                     End If
                 End If
