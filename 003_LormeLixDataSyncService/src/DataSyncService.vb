@@ -304,14 +304,14 @@ Public Class DataSyncService
 
     Private Sub DebugTable(dt As DataTable)
         Dim output As String = ""
-        Dim collumns As String = ""
+        Dim columns As String = ""
         For Each column As DataColumn In dt.Columns
-            collumns &= column.ColumnName & ","
+            columns &= column.ColumnName & ","
         Next
         For Each row As DataRow In dt.Rows
             output &= String.Join(",", row.ItemArray)
         Next
-        WriteToEventLog(String.Format("{0}{2}{1}", collumns.TrimEnd(","), output.TrimEnd(","), vbCrLf), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
+        WriteToEventLog(String.Format("{0}{2}{1}", columns.TrimEnd(","), output.TrimEnd(","), vbCrLf), EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
     End Sub
 
 #Region "IDisposable Support"

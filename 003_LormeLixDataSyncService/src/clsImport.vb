@@ -44,11 +44,6 @@ Public Class clsImport
                 entid = catalog.EntId
                 catid = catalog.CatId
 
-                Dim entcode = catalog.EntCode
-                Dim catcode = catalog.CatCode
-                Dim catver = catalog.Version
-                Dim catname = catalog.CatName
-
                 ''' ENTERPRISE DATA INSERT STATEMENT
                 Dim entrow() = enterprises.Select(String.Format("ID='{0}'", entid))
                 Dim sqlite_ent As String = "INSERT INTO ent_info " &
