@@ -234,10 +234,10 @@ Public Class PMPointer
    End Sub
 
    ''' <summary>
-   ''' FolderPath holds any text stored under the node, such as the MultiUser number; Node is looked
+   ''' Value is any text stored under the node, such as the MultiUser number; Node is looked
    ''' up as a direct child of the root.
    ''' </summary>
-   Private Shared Sub UpdatePointer(FolderPath As String, Node As String)
+   Private Shared Sub UpdatePointer(Value As String, Node As String)
       If File.Exists(PMPointer.GetPointerPath) = False Then
          PMPointer.CreatePointerXML()
       End If
@@ -247,13 +247,13 @@ Public Class PMPointer
       xdoc.Load(PMPointer.GetPointerPath)
       Dim xnode As XmlNode = xdoc.DocumentElement.SelectSingleNode(Node)
       If xnode Is Nothing Then
-         Dim xroot As XmlElement = xdoc.CreateElement(Node)
-         Dim xtxt As XmlText = xdoc.CreateTextNode(FolderPath)
-         xdoc.DocumentElement.AppendChild(xroot)
+         Dim xchild As XmlElement = xdoc.CreateElement(Node)
+         Dim xtxt As XmlText = xdoc.CreateTextNode(Value)
+         xdoc.DocumentElement.AppendChild(xchild)
          ' LastChild is the element appended on the line above, so the text lands inside it.
          xdoc.DocumentElement.LastChild.AppendChild(xtxt)
       Else
-         xnode.InnerText = FolderPath
+         xnode.InnerText = Value
       End If
 
       ' Saving rewrites the whole file.
