@@ -28,7 +28,7 @@ Public Module DataSyncHost
         Dim line As String = input.ReadLine()
         While line IsNot Nothing AndAlso line.Trim <> "Quit"
             Dim words As String() = line.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
-            Dim call1 As Action = Nothing
+            Dim oneWay As Action = Nothing
             Try
                 Select Case If(words.Length = 0, "", words(0))
                     Case ""
@@ -37,27 +37,27 @@ Public Module DataSyncHost
                             channel = New ClientChannel(words(1))
                             channels(words(1)) = channel
                         End If
-                        call1 = Sub() service.Register(words(1))
+                        oneWay = Sub() service.Register(words(1))
                     Case "Disconnect"
                         Dim closing As ClientChannel = channels(words(1))
                         channels.Remove(words(1))
-                        call1 = Sub()
+                        oneWay = Sub()
                                     service.Disconnect(words(1))
                                     closing.Channel.Close()
                                 End Sub
-                    Case "GetData" : call1 = AddressOf service.GetData
-                    Case "CachedRefresh" : call1 = AddressOf service.CachedRefresh
+                    Case "GetData" : oneWay = AddressOf service.GetData
+                    Case "CachedRefresh" : oneWay = AddressOf service.CachedRefresh
                     Case "Download"
                         If words(1) = "cancel" Then
-                            call1 = Sub() service.Download("cancel", "")
+                            oneWay = Sub() service.Download("cancel", "")
                         Else
                             Dim data As String = File.ReadAllText(words(1)), schema As String = File.ReadAllText(words(2))
-                            call1 = Sub() service.Download(data, schema)
+                            oneWay = Sub() service.Download(data, schema)
                         End If
-                    Case "RemoveCatalogs" : call1 = Sub() service.RemoveCatalogs(words(1), CBool(words(2)))
-                    Case "RemoveData" : call1 = Sub() service.RemoveData(words(1))
-                    Case "SetCatalogStatus" : call1 = Sub() service.SetCatalogStatus(words(1), CInt(words(2)))
-                    Case "MakeBusy" : call1 = AddressOf service.MakeBusy
+                    Case "RemoveCatalogs" : oneWay = Sub() service.RemoveCatalogs(words(1), CBool(words(2)))
+                    Case "RemoveData" : oneWay = Sub() service.RemoveData(words(1))
+                    Case "SetCatalogStatus" : oneWay = Sub() service.SetCatalogStatus(words(1), CInt(words(2)))
+                    Case "MakeBusy" : oneWay = AddressOf service.MakeBusy
                     Case "GetSettings"
                         OperationContext.Current = NewContext(channel)
                         For Each pair In service.GetSettings()
@@ -79,7 +79,7 @@ Public Module DataSyncHost
             Catch ex As Exception
                 Console.WriteLine($"{line}: {ex.GetType.Name}: {ex.Message}")
             End Try
-            If call1 IsNot Nothing Then StartOneWay(line, call1, channel)
+            If oneWay IsNot Nothing Then StartOneWay(line, oneWay, channel)
             line = input.ReadLine()
         End While
         For Each t As Thread In running
