@@ -89,7 +89,7 @@ Public Class DataSyncWindowsService
             reliableSession.Ordered = True
 
             Dim dualBinding As New System.ServiceModel.WSDualHttpBinding(System.ServiceModel.WSDualHttpSecurityMode.None)
-            dualBinding.MaxReceivedMessageSize = 2147483647
+            dualBinding.MaxReceivedMessageSize = Integer.MaxValue
             dualBinding.ReceiveTimeout = TimeSpan.Parse("24.20:31:23.6470000")
             dualBinding.SendTimeout = TimeSpan.Parse("24.20:31:23.6470000")
             dualBinding.ReliableSession = reliableSession

@@ -263,36 +263,36 @@ Public Class clsImport
                 Exit Sub
             End If
             Dim strWhere = String.Format("CAT_ID='{0}'", catid)
-            Dim r1 = cat_remote.Select(strWhere)
+            Dim remoteRows = cat_remote.Select(strWhere)
 
             GetLocalTables()
-            Dim r2 = cat_local.Select(strWhere)
+            Dim localRows = cat_local.Select(strWhere)
 
-            If r1.Count = 0 And r2.Count <> 0 Then
-                Dim r2row = r2(0)
-                WriteToEventLog(String.Format("Catalog Missing from Remote Database: {0} - {1} - Deleting", r2row.Item("CAT_ID"), r2row.Item("CAT_NAME")),
+            If remoteRows.Count = 0 And localRows.Count <> 0 Then
+                Dim localRow = localRows(0)
+                WriteToEventLog(String.Format("Catalog Missing from Remote Database: {0} - {1} - Deleting", localRow.Item("CAT_ID"), localRow.Item("CAT_NAME")),
                                 EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
                 strFirstSQL = "UPDATE cat_info SET DISABLE='3' WHERE CAT_ID=@CAT_ID;"
-                sqlParams.Add(New SQLiteParameter("@CAT_ID", r2row.Item("CAT_ID")))
+                sqlParams.Add(New SQLiteParameter("@CAT_ID", localRow.Item("CAT_ID")))
                 strSQL += strFirstSQL
             Else
-                If r2.Count = 0 And r1.Count <> 0 Then
-                    Dim r1row = r1(0)
-                    WriteToEventLog(String.Format("Error Importing {1} ({0}). Local Catalog ID Missing.", r1row.Item("CAT_ID"), r1row.Item("CAT_NAME")),
+                If localRows.Count = 0 And remoteRows.Count <> 0 Then
+                    Dim remoteRow = remoteRows(0)
+                    WriteToEventLog(String.Format("Error Importing {1} ({0}). Local Catalog ID Missing.", remoteRow.Item("CAT_ID"), remoteRow.Item("CAT_NAME")),
                                     EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
                     Exit Sub
                 End If
 
-                If r2.Count = 0 And r1.Count = 0 Then
+                If localRows.Count = 0 And remoteRows.Count = 0 Then
                     WriteToEventLog(String.Format("Remote and Local Database are empty for Catalog ID {0}.", catid), EventLogEntryType.Error, "LanleVel Data Sync Service", "LanleVel Service")
                     Exit Sub
                 End If
 
-                If r2.Count <> 0 And r1.Count <> 0 Then
-                    Dim r1row = r1(0)
-                    Dim r2row = r2(0)
+                If localRows.Count <> 0 And remoteRows.Count <> 0 Then
+                    Dim remoteRow = remoteRows(0)
+                    Dim localRow = localRows(0)
                     Dim fields = {"CAT_ID", "CAT_CODE", "VER", "START_DATE", "END_DATE", "ORIGIN_CAT_ID", "ENT_ID", "DISABLE", "CAT_NAME"}
-                    Dim differs = fields.Any(Function(f) r1row.Item(f).ToString <> r2row.Item(f).ToString)
+                    Dim differs = fields.Any(Function(f) remoteRow.Item(f).ToString <> localRow.Item(f).ToString)
                     If differs Then
                         strFirstSQL = "UPDATE cat_info SET CAT_CODE=@CAT_CODE, " &
                                                         "VER=@VER, " &
@@ -302,25 +302,25 @@ Public Class clsImport
                                                         "ENT_ID=@ENT_ID, " &
                                                         "DISABLE=@DISABLE WHERE CAT_ID=@CAT_ID; " &
                                       "UPDATE cat_desc SET CAT_NAME=@CAT_NAME WHERE CAT_ID=@CAT_ID AND LANG_ID=1;"
-                        sqlParams.Add(New SQLiteParameter("@CAT_ID", r1row.Item("CAT_ID")))
-                        sqlParams.Add(New SQLiteParameter("@CAT_CODE", CObj(r1row.Item("CAT_CODE").ToString)))
-                        sqlParams.Add(New SQLiteParameter("@VER", CObj(r1row.Item("VER").ToString)))
-                        sqlParams.Add(New SQLiteParameter("@START_DATE", CObj(r1row.Item("START_DATE").ToString)))
-                        sqlParams.Add(New SQLiteParameter("@END_DATE", CObj(r1row.Item("END_DATE").ToString)))
-                        sqlParams.Add(New SQLiteParameter("@ORIGIN_CAT_ID", CObj(r1row.Item("ORIGIN_CAT_ID").ToString)))
-                        sqlParams.Add(New SQLiteParameter("@ENT_ID", CObj(r1row.Item("ENT_ID").ToString)))
-                        sqlParams.Add(New SQLiteParameter("@DISABLE", CObj(r1row.Item("DISABLE").ToString)))
-                        sqlParams.Add(New SQLiteParameter("@CAT_NAME", CObj(r1row.Item("CAT_NAME").ToString)))
+                        sqlParams.Add(New SQLiteParameter("@CAT_ID", remoteRow.Item("CAT_ID")))
+                        sqlParams.Add(New SQLiteParameter("@CAT_CODE", CObj(remoteRow.Item("CAT_CODE").ToString)))
+                        sqlParams.Add(New SQLiteParameter("@VER", CObj(remoteRow.Item("VER").ToString)))
+                        sqlParams.Add(New SQLiteParameter("@START_DATE", CObj(remoteRow.Item("START_DATE").ToString)))
+                        sqlParams.Add(New SQLiteParameter("@END_DATE", CObj(remoteRow.Item("END_DATE").ToString)))
+                        sqlParams.Add(New SQLiteParameter("@ORIGIN_CAT_ID", CObj(remoteRow.Item("ORIGIN_CAT_ID").ToString)))
+                        sqlParams.Add(New SQLiteParameter("@ENT_ID", CObj(remoteRow.Item("ENT_ID").ToString)))
+                        sqlParams.Add(New SQLiteParameter("@DISABLE", CObj(remoteRow.Item("DISABLE").ToString)))
+                        sqlParams.Add(New SQLiteParameter("@CAT_NAME", CObj(remoteRow.Item("CAT_NAME").ToString)))
                         strSQL += strFirstSQL
-                        r2row.Item("CAT_NAME") = r1row.Item("CAT_NAME")
-                        r2row.Item("CAT_CODE") = r1row.Item("CAT_CODE")
-                        r2row.Item("VER") = r1row.Item("VER")
-                        r2row.Item("START_DATE") = r1row.Item("START_DATE")
-                        r2row.Item("END_DATE") = r1row.Item("END_DATE")
-                        r2row.Item("ORIGIN_CAT_ID") = r1row.Item("ORIGIN_CAT_ID")
-                        r2row.Item("ENT_ID") = r1row.Item("ENT_ID")
-                        r2row.Item("DISABLE") = r1row.Item("DISABLE")
-                        WriteToEventLog(String.Format("Updating Catalog differences for {0}", r2row.Item("CAT_NAME")),
+                        localRow.Item("CAT_NAME") = remoteRow.Item("CAT_NAME")
+                        localRow.Item("CAT_CODE") = remoteRow.Item("CAT_CODE")
+                        localRow.Item("VER") = remoteRow.Item("VER")
+                        localRow.Item("START_DATE") = remoteRow.Item("START_DATE")
+                        localRow.Item("END_DATE") = remoteRow.Item("END_DATE")
+                        localRow.Item("ORIGIN_CAT_ID") = remoteRow.Item("ORIGIN_CAT_ID")
+                        localRow.Item("ENT_ID") = remoteRow.Item("ENT_ID")
+                        localRow.Item("DISABLE") = remoteRow.Item("DISABLE")
+                        WriteToEventLog(String.Format("Updating Catalog differences for {0}", localRow.Item("CAT_NAME")),
                                         EventLogEntryType.Information, "LanleVel Data Sync Service", "LanleVel Service")
                     End If
                 End If

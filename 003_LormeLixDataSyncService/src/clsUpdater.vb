@@ -649,8 +649,8 @@ Public Class clsUpdater
             'cleanup previos catalog versions based on rules
             WriteToBusy("Determining Catalog Retention")
 
-            Dim difTable As DataTable = cat_local.DefaultView.ToTable(True, "ORIGIN_CAT_ID", "ENT_ID")
-            For Each row As DataRow In difTable.Rows
+            Dim uniqueView As DataTable = cat_local.DefaultView.ToTable(True, "ORIGIN_CAT_ID", "ENT_ID")
+            For Each row As DataRow In uniqueView.Rows
                 Dim origin_catid As String = row("ORIGIN_CAT_ID")
                 Dim entid As String = row("ENT_ID")
                 Dim query = $"ORIGIN_CAT_ID='{origin_catid}' and ENT_ID='{entid}'"
@@ -1108,7 +1108,7 @@ Public Class clsUpdater
 
         If Not isFaulted() Then callback.DownloadsComplete(downloadscompleted, downloaderrors)
 
-        Dim fixed As IEnumerable(Of PMCatalog)
+        Dim dataOnly As IEnumerable(Of PMCatalog)
 
         'This is all data so update the XML files
         If mydata.Count <> 0 And Not isCancelled Then
@@ -1133,21 +1133,21 @@ Public Class clsUpdater
         End If
 
         'Import the catalogs
-        Dim uniqueCats As New HashSet(Of ULong)
+        Dim catalogEntIds As New HashSet(Of ULong)
         For Each catalog In mycatalogs
-            uniqueCats.Add(catalog.EntId)
+            catalogEntIds.Add(catalog.EntId)
         Next
 
-        fixed = From d In mydata
-                Where Not uniqueCats.Contains(d.EntId)
+        dataOnly = From d In mydata
+                Where Not catalogEntIds.Contains(d.EntId)
                 Select d
 
-        If fixed.Count <> 0 Then
+        If dataOnly.Count <> 0 Then
             Dim import_data As New clsImport
             If mycatalogs.Count = 0 Then
                 AddHandler import_data.OnImportComplete, AddressOf OnImportComplete
             End If
-            import_data.ImportDataNow(fixed, ent_remote)
+            import_data.ImportDataNow(dataOnly, ent_remote)
         End If
 
 
@@ -1158,7 +1158,7 @@ Public Class clsUpdater
             new_import.ImportNow(mycatalogs, ent_remote)
         End If
 
-        If fixed.Count = 0 And mycatalogs.Count = 0 Then
+        If dataOnly.Count = 0 And mycatalogs.Count = 0 Then
             OnImportComplete()
         End If
 
