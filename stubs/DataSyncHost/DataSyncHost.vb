@@ -42,9 +42,9 @@ Public Module DataSyncHost
                         Dim closing As ClientChannel = channels(words(1))
                         channels.Remove(words(1))
                         oneWay = Sub()
-                                    service.Disconnect(words(1))
-                                    closing.Channel.Close()
-                                End Sub
+                                     service.Disconnect(words(1))
+                                     closing.Channel.Close()
+                                 End Sub
                     Case "GetData" : oneWay = AddressOf service.GetData
                     Case "CachedRefresh" : oneWay = AddressOf service.CachedRefresh
                     Case "Download"
